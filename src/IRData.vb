@@ -223,7 +223,7 @@ Public Class IRData
                 Dim chart As String = Mid(respString, chartPos + 10, endChartPos - chartPos - 11)
                 ' A non-numeric or empty id becomes "0", so the session key and the image URL
                 ' always carry a number.
-                Dim chartID As String = Trim(getQSVariable(Mid(chart, InStr(chart, "?")), "id"))
+                Dim chartID As String = Trim(getQSVariable(Mid(chart, InStr(chart, "?") + 1), "id"))
                 If Not IsNumeric(chartID) Then
                     chartID = "0"
                 End If
@@ -291,7 +291,7 @@ Public Class IRData
 			
 			' Resizing applies only to chart actions and only when both sizes are positive; 0
 			' leaves the report's own size.
-			If InStr(LCase(getQSVariable(url, "action")), "chart") > 0 And chart_width > 0 And chart_height > 0 Then
+			If InStr(LCase(getQSVariable(getQS(url), "action")), "chart") > 0 And chart_width > 0 And chart_height > 0 Then
 				url = changeQSVariable(url, "chart_width", chart_width)
 				url = changeQSVariable(url, "chart_height", chart_height)
 			End If
@@ -591,7 +591,7 @@ Public Class IRData
             Controls.Add(lbl6)
         End Try
     End Sub
-    Protected Sub RenderWebPart(ByVal output As HtmlTextWriter)
+    Protected Overrides Sub RenderContents(ByVal output As HtmlTextWriter)
         Try
             ' user_id stays 0 when no Users row matches the login name or the lookup failed.
             If user_id = 0 Then

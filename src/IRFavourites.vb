@@ -274,7 +274,7 @@ WebDisplayName("Show Favourites")>
 
   ' Ensure child controls are created
   ' and then render them within the RenderChildren
-  Protected Sub RenderWebPart(ByVal output As HtmlTextWriter)
+  Protected Overrides Sub RenderContents(ByVal output As HtmlTextWriter)
     Try
       ' Ensure Child Controls have been created
       EnsureChildControls()

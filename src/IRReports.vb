@@ -167,7 +167,7 @@ Public Class IRReports
 
   ' Ensure child controls are created
   ' and then render them within the RenderChildren
-  Protected Sub RenderWebPart(ByVal output As HtmlTextWriter)
+  Protected Overrides Sub RenderContents(ByVal output As HtmlTextWriter)
     Try
       ' Ensure Child Controls have been created
       EnsureChildControls()
