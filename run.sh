@@ -12,6 +12,7 @@ dotnet build src/IRWebPartsIRWebParts.vbproj -o example/bin
 dotnet build stubs/ReportServer/ReportServer.vbproj -o .run/reportserver
 
 trap 'kill $(jobs -p) 2>/dev/null; wait' EXIT
+trap exit INT TERM
 rm -rf .run/db
 mariadb-install-db --user=root --datadir="$PWD/.run/db" --auth-root-authentication-method=normal >/dev/null
 mariadbd --user=root --datadir="$PWD/.run/db" --socket="$PWD/.run/db.sock" --port=3307 --bind-address=127.0.0.1 2>.run/db.log &
