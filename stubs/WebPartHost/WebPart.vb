@@ -28,8 +28,9 @@ Public Class WebPart
         If Not personalized Then
             personalized = True
             SyncLock saved
+                Dim value As Object = Nothing
                 For Each p In PersonalizableProperties()
-                    If saved.ContainsKey(KeyOf(p)) Then p.SetValue(Me, saved(KeyOf(p)), Nothing)
+                    If saved.TryGetValue(KeyOf(p), value) Then p.SetValue(Me, value, Nothing)
                 Next
             End SyncLock
         End If
