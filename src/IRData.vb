@@ -244,7 +244,7 @@ Public Class IRData
                 Dim nLen As Integer = CInt(objResponse2.ContentLength)
 
                 If nLen > 0 Then
-                    ReDim bytes(nLen)
+                    ReDim bytes(nLen - 1)
 
                     For i As Integer = 0 To nLen - 1
                         ' ReadByte returns -1 if the stream ends early. Converting that to Byte
@@ -565,6 +565,7 @@ Public Class IRData
             Dim lbl6 = New Label
             lbl6.Text = ex.Message
             Controls.Add(lbl6)
+            conn.Close()
         End Try
 
     End Sub
@@ -715,10 +716,11 @@ Public Class IRData
             f_id = SharedFavID
         End If
 
-        ' The saved id must be one of the list values; the ListControl setter raises
-        ' ArgumentOutOfRangeException otherwise. With no handler here, that ends
-        ' CreateChildControls in its Catch.
-        dr1.SelectedValue = f_id
+        ' Only an id in the list is selected (the ListControl setter may raise for any other); a
+        ' new part's 0 or a report no longer accessible leaves "Please Select".
+        If dr1.Items.FindByValue(f_id) IsNot Nothing Then
+            dr1.SelectedValue = f_id
+        End If
 
 
     End Sub

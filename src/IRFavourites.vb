@@ -91,10 +91,10 @@ WebDisplayName("Show Favourites")>
 
     MyBase.CreateChildControls()
 
-    Try
+    ' Create a new ODBC Data connection
+    Dim irConn As OdbcConnection = New OdbcConnection("dsn=ir_system33;")
 
-      ' Create a new ODBC Data connection
-      Dim irConn As OdbcConnection = New OdbcConnection("dsn=ir_system33;")
+    Try
 
       ' Open the connection
       irConn.Open()
@@ -268,6 +268,7 @@ WebDisplayName("Show Favourites")>
       ' section already added stays and the message follows it.
       ErrorLabel.Text = e.Message
       Me.Controls.Add(ErrorLabel)
+      irConn.Close()
     End Try
 
   End Sub

@@ -46,10 +46,10 @@ Public Class IRReports
 
     MyBase.CreateChildControls()
 
-    Try
+    ' Create a new ODBC Data connection
+    Dim irConn As OdbcConnection = New OdbcConnection("dsn=ir_system33;")
 
-      ' Create a new ODBC Data connection
-      Dim irConn As OdbcConnection = New OdbcConnection("dsn=ir_system33;")
+    Try
 
       ' Open the connection
       irConn.Open()
@@ -160,6 +160,7 @@ Public Class IRReports
       Dim ErrorLabel As New Label()
       ErrorLabel.Text = e.Message
       Me.Controls.Add(ErrorLabel)
+      irConn.Close()
 
     End Try
 

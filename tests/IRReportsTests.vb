@@ -13,11 +13,15 @@ Public Class IRReportsTests
     End Sub
 
     <Fact>
-    Public Sub DatabaseErrorShowsAsLabelInPlaceOfTheList()
+    Public Sub DatabaseErrorShowsAsLabelInPlaceOfTheListAndClosesTheConnection()
+        Const connections = "SELECT COUNT(*) FROM information_schema.PROCESSLIST"
         Visitor.Sql("RENAME TABLE Mappings TO Mappings_gone")
         Try
+            Dim before = Visitor.Sql(connections)
             Dim jsmith As New Visitor("jsmith")
             jsmith.Open("Default.aspx")
+            ' The three parts on the page all fail after opening their connection.
+            Assert.True(Visitor.Sql(connections) <= before)
             Assert.Contains("<span>", jsmith.Part("reports"))
             Assert.Contains("Mappings' doesn't exist", jsmith.Part("reports"))
             Assert.DoesNotContain("<table", jsmith.Part("reports"))

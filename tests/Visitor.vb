@@ -74,11 +74,14 @@ Public Class Visitor
         Return (CInt(bytes(at)) << 24) Or (CInt(bytes(at + 1)) << 16) Or (CInt(bytes(at + 2)) << 8) Or bytes(at + 3)
     End Function
 
-    ''' <summary>Runs SQL on the site's database through its DSN (ODBCINI is set by run.sh).</summary>
-    Public Shared Sub Sql(ByVal command As String)
+    ''' <summary>
+    ''' Runs SQL on the site's database through its DSN (ODBCINI is set by run.sh) and returns the
+    ''' first value that it reads, if any.
+    ''' </summary>
+    Public Shared Function Sql(ByVal command As String) As Object
         Using conn As New OdbcConnection("DSN=ir_system33")
             conn.Open()
-            Call New OdbcCommand(command, conn).ExecuteNonQuery()
+            Return New OdbcCommand(command, conn).ExecuteScalar()
         End Using
-    End Sub
+    End Function
 End Class
