@@ -276,9 +276,6 @@ Public Class IRData
     Public Function getQS(ByVal url As String)
         Dim u As Object
         u = Mid(url, InStr(url, "?") + 1)
-        Dim l = New Label
-
-        l.Text = u
         Return u
     End Function
 
@@ -297,9 +294,6 @@ Public Class IRData
 			End If
 			
             Dim stringResults As String = GetWebPageAsString(url)
-
-            Dim qs As String
-            qs = Mid(url, InStr(url, "?") + 1)
 			
             ' The getIRimg marker appears only when a chart was found, so resize controls are kept
             ' only for charts.
@@ -459,8 +453,6 @@ Public Class IRData
     ''' urlsalesbuddy/dir_url go into every URL built in setupFavouritesList.
     ''' </summary>
     Protected Overrides Sub CreateChildControls()
-        Dim inScope As Boolean = False
-
         Try
             'Shows the report list and the selected report on the webpart
             conn = New OdbcConnection("dsn=ir_system33")
@@ -558,8 +550,6 @@ Public Class IRData
 
             End If
 
-            Dim lbla As Label = New Label
-            lbla.Text = errors
             conn.Close()
         Catch ex As Exception
             Dim lbl6 = New Label
@@ -674,10 +664,8 @@ Public Class IRData
     ''' result makes Dictionary.Add raise ArgumentException.
     ''' </summary>
     Private Sub setupFavouritesList()
-        Dim thissql As String = ""
         Dim cmd As New OdbcCommand
         Dim oReader As OdbcDataReader = Nothing
-        Dim favourite_report_id As Integer
         Dim sqlstring As String = "" 'commands to retrieve report names and report urls
         dr1.Font.Size = "8"
         AddHandler dr1.SelectedIndexChanged, AddressOf dr1_SelectedIndexChanged
