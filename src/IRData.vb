@@ -219,7 +219,7 @@ Public Class IRData
             Dim chartPos As Integer = InStr(respString, "<img src=""analysis_", CompareMethod.Text)
             If chartPos > 0 Then
 
-                Dim endChartPos As String = InStr(chartPos + 12, respString, " border=", CompareMethod.Text)
+                Dim endChartPos As Integer = InStr(chartPos + 12, respString, " border=", CompareMethod.Text)
                 Dim chart As String = Mid(respString, chartPos + 10, endChartPos - chartPos - 11)
                 ' A non-numeric or empty id becomes "0", so the session key and the image URL
                 ' always carry a number.
