@@ -156,9 +156,9 @@ Public Class IRData
             cmd.Connection = c
             oReader = cmd.ExecuteReader
         Catch ex As Exception
-            Dim lbl6 = New Label
-            lbl6.Text = ex.Message
-            Controls.Add(lbl6)
+            Dim errorLabel = New Label
+            errorLabel.Text = ex.Message
+            Controls.Add(errorLabel)
         End Try
     End Sub
     ''' <summary>
@@ -316,9 +316,9 @@ Public Class IRData
             c2.Text = stringResults
 
         Catch ex As Exception
-            Dim lbl6 = New Label
-            lbl6.Text = ex.Message
-            Controls.Add(lbl6)
+            Dim errorLabel = New Label
+            errorLabel.Text = ex.Message
+            Controls.Add(errorLabel)
         End Try
     End Sub
     ''' <summary>
@@ -409,9 +409,9 @@ Public Class IRData
             dr1_SelectedIndexChanged(sender, e)
 
         Catch ex As Exception
-            Dim lbl6 = New Label
-            lbl6.Text = ex.Message
-            Controls.Add(lbl6)
+            Dim errorLabel = New Label
+            errorLabel.Text = ex.Message
+            Controls.Add(errorLabel)
         End Try
     End Sub
     Protected Sub drButton_onClick(ByVal sender As Object, ByVal e As EventArgs)
@@ -420,9 +420,9 @@ Public Class IRData
             dr1_SelectedIndexChanged(sender, e)
 
         Catch ex As Exception
-            Dim lbl6 = New Label
-            lbl6.Text = ex.Message
-            Controls.Add(lbl6)
+            Dim errorLabel = New Label
+            errorLabel.Text = ex.Message
+            Controls.Add(errorLabel)
         End Try
     End Sub
     ''' <summary>
@@ -443,9 +443,9 @@ Public Class IRData
                 c12.Controls.Add(gotoLink)
             End If
         Catch ex As Exception
-            Dim lbl6 = New Label
-            lbl6.Text = ex.Message
-            Controls.Add(lbl6)
+            Dim errorLabel = New Label
+            errorLabel.Text = ex.Message
+            Controls.Add(errorLabel)
         End Try
     End Sub
     ''' <summary>
@@ -552,9 +552,9 @@ Public Class IRData
 
             conn.Close()
         Catch ex As Exception
-            Dim lbl6 = New Label
-            lbl6.Text = ex.Message
-            Controls.Add(lbl6)
+            Dim errorLabel = New Label
+            errorLabel.Text = ex.Message
+            Controls.Add(errorLabel)
             conn.Close()
         End Try
 
@@ -577,9 +577,9 @@ Public Class IRData
                 Title = rTitles.Item(fID)
             End If
         Catch ex As Exception
-            Dim lbl6 = New Label
-            lbl6.Text = ex.Message
-            Controls.Add(lbl6)
+            Dim errorLabel = New Label
+            errorLabel.Text = ex.Message
+            Controls.Add(errorLabel)
         End Try
     End Sub
     Protected Overrides Sub RenderContents(ByVal output As HtmlTextWriter)
@@ -591,9 +591,9 @@ Public Class IRData
                 RenderChildren(output)
             End If
         Catch ex As Exception
-            Dim lbl6 = New Label
-            lbl6.Text = ex.Message
-            Controls.Add(lbl6)
+            Dim errorLabel = New Label
+            errorLabel.Text = ex.Message
+            Controls.Add(errorLabel)
         End Try
     End Sub
     Private Function getUserID()
@@ -624,9 +624,9 @@ Public Class IRData
             oReader.Close()
             Return u_id
         Catch ex As Exception
-            Dim lbl6 = New Label
-            lbl6.Text = ex.Message
-            Controls.Add(lbl6)
+            Dim errorLabel = New Label
+            errorLabel.Text = ex.Message
+            Controls.Add(errorLabel)
             Return 0
         End Try
     End Function
@@ -636,7 +636,7 @@ Public Class IRData
     ''' a separator. If several rows come back the last wins; on no row or any error it returns "".
     ''' </summary>
     Private Function getURLSalesBuddy()
-        Dim dirTest As String = ""
+        Dim analysisURL As String = ""
 
         Try
             Dim sql As String = ""
@@ -649,14 +649,14 @@ Public Class IRData
 
                 dir_url = oReader.Item("urlsalesbuddy")
 
-                dirTest = dir_url & "analysis.asp?"
+                analysisURL = dir_url & "analysis.asp?"
             End While
             oReader.Close()
         Catch ex As Exception
         Finally
         End Try
 
-        Return dirTest
+        Return analysisURL
     End Function
 
     ''' <summary>

@@ -116,15 +116,15 @@ WebDisplayName("Show Favourites")>
       cache_favourites_table.Font.Bold = True
 
       ' Define our variables
-      Dim irPage As String
+      Dim username As String
       Dim usr_id As Integer
       Dim sub_domain As String
 
       ' Get the user's details and the sub directory
-      irPage = HttpContext.Current.Request.ServerVariables("auth_user")
-      If InStr(irPage, "\") Then
+      username = HttpContext.Current.Request.ServerVariables("auth_user")
+      If InStr(username, "\") Then
         ' In Domain
-        irPage = Trim(Mid(irPage, InStr(irPage, "\") + 1))
+        username = Trim(Mid(username, InStr(username, "\") + 1))
       End If
 
       ' Stays 0 when no Users row matches the login, and the later queries then run for user id
@@ -134,7 +134,7 @@ WebDisplayName("Show Favourites")>
       irSQL = "SELECT id FROM Users WHERE login_name=?"
       ' ODBC binds ? placeholders by position, so only the order matters and the name is not
       ' used. A Nothing login is sent as an empty string.
-      irCmd.Parameters.AddWithValue("@login_name", If(irPage, ""))
+      irCmd.Parameters.AddWithValue("@login_name", If(username, ""))
       execSQL(irConn, irSQL, irCmd, irReader)
       While irReader.Read()
         usr_id = CLng(irReader("id"))

@@ -65,11 +65,11 @@ Public Class IRReports
       ' The whole table is tinted, so rows here are not striped.
       cpl_table.BackColor = System.Drawing.Color.Lavender
 
-      Dim irPage As String
+      Dim username As String
 
-      irPage = HttpContext.Current.Request.ServerVariables("auth_user")
-      If InStr(irPage, "\") Then
-        irPage = Trim(Mid(irPage, InStr (irPage, "\") + 1) )
+      username = HttpContext.Current.Request.ServerVariables("auth_user")
+      If InStr(username, "\") Then
+        username = Trim(Mid(username, InStr (username, "\") + 1) )
       End If
 
       ' Stays 0 when the login has no Users row, so the mapping query then matches user id 0.
@@ -77,7 +77,7 @@ Public Class IRReports
 
       irSQL = "SELECT id FROM Users WHERE login_name=?"
       ' ODBC binds ? by position, so the parameter name is not used.
-      irCmd.Parameters.AddWithValue("@login_name", If(irPage, ""))
+      irCmd.Parameters.AddWithValue("@login_name", If(username, ""))
 
       execSQL(irConn, irSQL, irCmd, irReader)
 
